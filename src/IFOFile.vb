@@ -477,7 +477,7 @@ Public Class IFOValues
   ''' An out-of-range index returns Nothing on get and is ignored on set. With bReplaceComma, the
   ''' getter decodes # back to commas and the setter encodes commas.
   ''' </summary>
-  Default Public Property value(ByVal i As Integer, Optional ByVal bReplaceComma As Boolean = False) As String
+  Default Public Property Item(ByVal i As Integer, Optional ByVal bReplaceComma As Boolean = False) As String
     Get
       If i >= 0 And i < _values.Count Then
         If bReplaceComma Then
