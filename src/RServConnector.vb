@@ -44,6 +44,8 @@ Public Class RServConnector
         Dim portName As String = String.Format("RClient_{0}", pid.ToString)
         Dim prvProperty As New Dictionary(Of String, String)
         prvProperty.Add("portName", portName)
+        'チャネル名もポートごとに分ける(1プロセスで複数のコネクタが登録できるように)
+        prvProperty.Add("name", portName)
 
         'クライアントチャネル作成
         'コールバックのためにサーバーチャネルも登録する
@@ -52,7 +54,7 @@ Public Class RServConnector
         Try
             If _channelObj Is Nothing Then
                 _channelObj = New IpcChannel(prvProperty, Nothing, bsf)
-                ChannelServices.RegisterChannel(_channelObj, True)
+                ChannelServices.RegisterChannel(_channelObj, TypeOf _channelObj Is ISecurableChannel)
             End If
         Catch e As System.Exception
             Dim msg = String.Format("[RServConnector.connectRServer] IpcChannelが開けません(portName={0})", portName) & vbNewLine
