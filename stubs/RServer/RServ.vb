@@ -40,7 +40,7 @@ Public Class RServ
   End Function
 
   ' Starts R and sources the start-up script. The error handler keeps R going after an error, as
-  ' a terminal session does, and lets END_CMD tell of it.
+  ' a terminal session does, and lets END_CMD tell of it; errors are shown as a terminal shows them.
   Public Sub startR()
     SyncLock _procLock
       Dim rPath As String = IO.Path.Combine(Environment.GetEnvironmentVariable("R_HOME"), "bin", "R")
@@ -56,7 +56,7 @@ Public Class RServ
       _reader.IsBackground = True
       _reader.Start()
 
-      runCommand("options(error = quote(options(vrp.srv.err = TRUE)))")
+      runCommand("options(error = quote(options(vrp.srv.err = TRUE)), showErrorCalls = FALSE)")
       If IO.File.Exists(_startupScript) Then
         runCommand(String.Format("source(""{0}"")", _startupScript.Replace("\", "/")))
       End If
