@@ -28,31 +28,30 @@ Public Class Host
     Return _icons.GetIconOf(_key).IfoPath
   End Function
 
+  ' per input of this icon, the link from its parent (FromName "" when none)
+  Private Function parentLinks() As List(Of VRPNetLink)
+    Dim links As New List(Of VRPNetLink)
+    For Each name As String In _icons.GetIconOf(_key).GetInputs()
+      Dim fromKey As Integer, fromName As String = ""
+      _links.GetFromOf(_key, name, fromKey, fromName)
+      links.Add(New VRPNetLink(fromKey, fromName, _key, name))
+    Next
+    Return links
+  End Function
+
   ' per input, the vdt file of the parent output linked to it ("" when none)
   Public Sub getMyInputFiles(ByRef ic As Short, ByRef inputFiles() As String)
-    Dim names() As String = _icons.GetIconOf(_key).GetInputs()
-    ic = CShort(names.Length)
-    ReDim inputFiles(ic - 1)
-    For i As Integer = 0 To ic - 1
-      Dim fromKey As Integer, fromName As String = ""
-      inputFiles(i) = ""
-      If _links.GetFromOf(_key, names(i), fromKey, fromName) Then
-        inputFiles(i) = Path.Combine(_workDir, String.Format("vdmNode{0}.{1}.vdt", fromKey, fromName))
-      End If
-    Next
+    Dim links As List(Of VRPNetLink) = parentLinks()
+    ic = CShort(links.Count)
+    inputFiles = links.Select(Function(l) If(l.FromName = "", "", _
+      Path.Combine(_workDir, String.Format("vdmNode{0}.{1}.vdt", l.FromKey, l.FromName)))).ToArray()
   End Sub
 
   ' per input, the parent icon's name
   Public Sub getMyParentIconNames(ByRef ic As Short, ByRef parentNames() As String)
-    Dim names() As String = _icons.GetIconOf(_key).GetInputs()
-    ic = CShort(names.Length)
-    ReDim parentNames(ic - 1)
-    For i As Integer = 0 To ic - 1
-      Dim fromKey As Integer, fromName As String = ""
-      _links.GetFromOf(_key, names(i), fromKey, fromName)
-      Dim parent As VRPNetIcon = _icons.GetIconOf(fromKey)
-      parentNames(i) = If(parent Is Nothing, "", parent.Name)
-    Next
+    Dim links As List(Of VRPNetLink) = parentLinks()
+    ic = CShort(links.Count)
+    parentNames = links.Select(Function(l) If(_icons.GetIconOf(l.FromKey) Is Nothing, "", _icons.GetIconOf(l.FromKey).Name)).ToArray()
   End Sub
 
   Public Function systemRoot() As String

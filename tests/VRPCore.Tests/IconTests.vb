@@ -103,6 +103,19 @@ Public Class IconTests
   End Sub
 
   <Fact>
+  Public Sub ScriptBindsLinkedInputsAndStoresOutputs()
+    FileFormatTests.vrpTable({{"RSrvCh", "-1"}, {"REnvID", "0"}, {"RID", "2"}, {"OutVarName", "result"}}).writeVdt(Path.Combine(_dir, "vdmNode2.result.vdt"))
+    File.WriteAllText(Path.Combine(_dir, "vdmNode6.result.vdt"), "not a table")
+    Dim vars As New IconVars()
+    vars.i.addVar("model")
+    vars.i.addVar("data")
+    vars.o.addVar("result")
+    Dim ru As New RUtils(New Host(_dir, 7))
+    Assert.Equal("model <- vrp2[[""result""]]" & vbCrLf, ru.genInVarWrapScript(vars))
+    Assert.Equal("vrp7 <<- list()" & vbCrLf & "vrp7[[""result""]] <<- result" & vbCrLf, ru.genOutVarWrapScript(vars))
+  End Sub
+
+  <Fact>
   Public Sub AsyncRunReportsSuccessAndErrors()
     Assert.Equal({True}, callIcon(open(1), "run"))
     Dim icon As ScriptIcon = open(2)
