@@ -106,14 +106,16 @@ Public Class RServ
   Private Sub readOutput(ByVal p As Process)
     Dim line As String = p.StandardOutput.ReadLine()
     Do While line IsNot Nothing
+      ' output that did not end its line comes before the tag
       Dim idx As Integer = line.IndexOf("@@VRP")
+      Dim tag As String = If(idx < 0, "", line.Substring(idx))
       SyncLock _lock
-        If _cur IsNot Nothing AndAlso idx <> 0 Then _cur.Output.Add(If(idx < 0, line, line.Substring(0, idx)))
-        If _cur IsNot Nothing AndAlso idx >= 0 AndAlso line.Substring(idx).StartsWith(ERR_TAG) Then
-          _cur.Err.Add(line.Substring(idx + ERR_TAG.Length))
+        If _cur IsNot Nothing Then
+          If idx <> 0 Then _cur.Output.Add(If(idx < 0, line, line.Substring(0, idx)))
+          If tag.StartsWith(ERR_TAG) Then _cur.Err.Add(tag.Substring(ERR_TAG.Length))
         End If
       End SyncLock
-      If idx >= 0 AndAlso line.Substring(idx).StartsWith(END_TAG) Then endCommand(line.Contains("TRUE"))
+      If tag.StartsWith(END_TAG) Then endCommand(tag.Contains("TRUE"))
       line = p.StandardOutput.ReadLine()
     Loop
     ' R ended: the running command fails
