@@ -373,8 +373,8 @@ Public Class VDTFile
                 For ientry As Integer = 0 To nmapEnt - 1
                     s = ""
                     cur = readBufStrEndWith0A(fbuf, cur, s)
-                    ' Each entry is a line of the form "index,text".
-                    Dim items() As String = s.Split(sep, StringSplitOptions.None)
+                    ' Each entry is a line of the form "index,text"; only the first comma separates them.
+                    Dim items() As String = s.Split(sep, 2, StringSplitOptions.None)
                     Dim idx As Integer = Integer.Parse(items(0))
                     Dim s1 As String = items(1)
                     map(idx) = s1

@@ -118,7 +118,7 @@ Public Class FileFormatTests
     other.setColTypes(New Integer() {VDTFile.TYPE_INT, VDTFile.TYPE_DOUBLE, VDTFile.TYPE_STR})
     other.colNames = New String() {"n", "d", "s"}
     Dim r As VdtRow = other.addNewRow()
-    r.setInt(0, 7) : r.setDouble(1, 1.5) : r.setStr(2, "a")
+    r.setInt(0, 7) : r.setDouble(1, 1.5) : r.setStr(2, "x,y")
     Assert.True(other.writeVdt(path))
     Dim isVrp As Boolean = True
     Assert.True(vdt.checkHeaderForVRP(path, isVrp))
@@ -126,7 +126,7 @@ Public Class FileFormatTests
     Assert.False(vdt.readVdt(path, True))
     Assert.True(vdt.readVdt(path))
     Assert.Equal(1.5, vdt.getRow(0).getDouble(1))
-    Assert.Equal("7", vdt.searchRowWithString(2, "a").getStr(0))
+    Assert.Equal("7", vdt.searchRowWithString(2, "x,y").getStr(0))
 
     Dim bytes() As Byte = File.ReadAllBytes(path)
     File.WriteAllBytes(path, bytes.Take(bytes.Length - 12).ToArray())
