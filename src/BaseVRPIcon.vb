@@ -694,6 +694,7 @@ ng1:
             ' The error is shown in a modal message box, so this call waits until the user closes
             ' it.
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+            ret(0) = False
             Return ret
         End Try
 

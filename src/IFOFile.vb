@@ -287,6 +287,7 @@ Public Class IFOFile
           ElseIf inputData = "$$$start" Then
             '複数行文字列
             If String.IsNullOrEmpty(lastKey) Then
+              sr.Close()
               Throw New Exception("ifo file format error (no key definition before $$$start)")
             End If
             ' Replaces the one-empty-value list stored for the preceding "Key=" line with an
@@ -314,6 +315,7 @@ Public Class IFOFile
                   ' isn't a comma, makes this throw, and load then returns False.
                   values = StrUtils.StripIFOValues(valuesWork)
                 Catch ex As Exception
+                  sr.Close()
                   Return False
                 End Try
                 If Not _map.ContainsKey(keyWork) Then

@@ -38,7 +38,7 @@ Public Class RServConnector
         End If
 
         'クライアント側のIPC設定
-        'セキュリティの制限を緩めます
+        'コールバックの受信には既定(Low)の型フィルタで足ります
         Dim IpcAddress As String = String.Format("ipc://RServ{0}/App", RSrvCh)
         Dim pid As Guid = Guid.NewGuid()
         Dim portName As String = String.Format("RClient_{0}", pid.ToString)
@@ -50,7 +50,7 @@ Public Class RServConnector
         'クライアントチャネル作成
         'コールバックのためにサーバーチャネルも登録する
         Dim bsf As New BinaryServerFormatterSinkProvider()
-        bsf.TypeFilterLevel = Runtime.Serialization.Formatters.TypeFilterLevel.Full
+        bsf.TypeFilterLevel = Runtime.Serialization.Formatters.TypeFilterLevel.Low
         Try
             If _channelObj Is Nothing Then
                 _channelObj = New IpcChannel(prvProperty, Nothing, bsf)
@@ -60,7 +60,7 @@ Public Class RServConnector
             Dim msg = String.Format("[RServConnector.connectRServer] IpcChannelが開けません(portName={0})", portName) & vbNewLine
             msg &= e.ToString()
             rsrv.errLn(msg)
-            ChannelServices.UnregisterChannel(_channelObj)
+            If Array.IndexOf(ChannelServices.RegisteredChannels, _channelObj) >= 0 Then ChannelServices.UnregisterChannel(_channelObj)
             _channelObj = Nothing
             _irsrv = Nothing
             Return Nothing
@@ -122,7 +122,7 @@ Public Class RServConnector
 
                     'RServer.exeを起動
                     rsrv.printLn(String.Format("[RServConnector.connectRServerAlways] RServerを起動します. appPath=({0}), appArg=({1})", RServer, appArg))
-                    Process.Start(RServer, appArg)
+                    Process.Start(RServer, appArg).Dispose()
 
                     'RServerの起動が確認されるまで待つ
                     If Not checkReadyToConnect(checkFile) Then
@@ -167,7 +167,7 @@ Public Class RServConnector
 
                 'RServer.exeを起動
                 rsrv.printLn(String.Format("[RServConnector.connectRServerAlways] RServerを起動します. appPath=({0}), appArg=({1})", RServer, appArg))
-                Process.Start(RServer, appArg)
+                Process.Start(RServer, appArg).Dispose()
 
                 'RServerの起動が確認されるまで待つ
                 If Not checkReadyToConnect(checkFile) Then

@@ -104,6 +104,7 @@ Partial Class RSrcExportForm
         'OpenFileDialog1
         '
         Me.OpenFileDialog1.FileName = "OpenFileDialog1"
+        Me.OpenFileDialog1.CheckFileExists = False
         '
         'RSrcExportForm
         '

@@ -207,7 +207,7 @@ Public Class VRPNetLinks
                 Dim keys2 As List(Of Integer) = SearchGoalKeys(key)
                 If keys2.Count > 0 Then
                     dest = MergeIntList(dest, keys2)
-                Else
+                ElseIf Not dest.Contains(key) Then
                     dest.Add(key)
                 End If
             Next

@@ -59,8 +59,10 @@ Public Class VRPNetwork
     ''' late bound, so its methods are resolved at run time.
     ''' </summary>
     Public Function ExportPrjFlowToRScript(ByVal vmsObj As Object, ByRef exportedRScriptPath As String) As Boolean
+        Dim dirSelectForm As RSrcExportForm = Nothing
+        Dim exportedPrjFlowDir As String = ""
         Try
-            Dim dirSelectForm As New RSrcExportForm()
+            dirSelectForm = New RSrcExportForm()
             ' The preference path is an empty string when the host's user root cannot be read.
             dirSelectForm.Init(GetUserPrefPath(vmsObj))
 
@@ -98,7 +100,6 @@ Public Class VRPNetwork
             Dim goalIconKey As Integer = CInt(vmsObj.getMyIconKey())
             ' The key read just above is the goal icon: GenScript orders the flow back from it
             ' and the script's last line names its variable.
-            Dim exportedPrjFlowDir As String = ""
             ' Asks the host to dump the current flow into a new temp folder, whose path comes
             ' back through the ByRef argument.
             If Not ExportPrjFlow(vmsObj, exportedPrjFlowDir) Then
@@ -135,15 +136,9 @@ Public Class VRPNetwork
 
                 ' Copies each RData file under the name the script uses, so the bare
                 ' rdataFile= names resolve when the script runs from the export folder.
-                CopyDataFilesToExportDir(exportDir)
-
-                ' The temp folder is deleted recursively, together with all exported list
-                ' files.
-                If Not VRPLog.file.debugOn Then
-                    '*** If debug mode is turned on, the exported prj_xxxx directory
-                    '*** is kept for debugging use. (Add it into the
-                    '*** zip file for problem analysis.)
-                    System.IO.Directory.Delete(exportedPrjFlowDir, True)
+                If Not CopyDataFilesToExportDir(exportDir) Then
+                    vmsObj.printMsgToVMS(String.Format("データファイルを{0}にコピーできませんでした", exportDir))
+                    Return False
                 End If
 
                 Return True
@@ -157,6 +152,16 @@ Public Class VRPNetwork
         Catch ex As Exception
             ' Any unexpected exception is shown in full in a message box.
             MsgBox(ex.ToString())
+        Finally
+            If dirSelectForm IsNot Nothing Then dirSelectForm.Dispose()
+            ' The temp folder is deleted recursively, together with all exported list
+            ' files, whether the export succeeded or not.
+            If exportedPrjFlowDir <> "" AndAlso Not VRPLog.file.debugOn Then
+                '*** If debug mode is turned on, the exported prj_xxxx directory
+                '*** is kept for debugging use. (Add it into the
+                '*** zip file for problem analysis.)
+                System.IO.Directory.Delete(exportedPrjFlowDir, True)
+            End If
         End Try
     End Function
 
@@ -421,7 +426,7 @@ Public Class VRPNetwork
                     ' after the inputs.
                     If targetIcon.isProcIcon Then
                         If targetIcon.FuncParamDescs.Count > 0 Then
-                            cmt += ", "
+                            If Not cmt.EndsWith("(") Then cmt += ", "
                             cmt += String.Join(", ", targetIcon.FuncParamDescs.ToArray())
                         End If
                     End If

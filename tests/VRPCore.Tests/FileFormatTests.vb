@@ -37,13 +37,12 @@ Public Class FileFormatTests
     Dim path As String = FileUtils.CombinePath(_dir, "b.ifo")
     File.WriteAllText(path, "k=""unclosed" & vbCrLf)
     Assert.False(New IFOFile().load(path))
-    Dim orphan As String = FileUtils.CombinePath(_dir, "c.ifo")
-    File.WriteAllText(orphan, "$$$start" & vbCrLf & "x" & vbCrLf & "$$$end" & vbCrLf)
-    Assert.Throws(Of Exception)(Function() New IFOFile().load(orphan))
-    Dim empty As String = FileUtils.CombinePath(_dir, "d.ifo")
-    File.WriteAllText(empty, "empty=" & vbCrLf)
+    ' a failed load releases the file, so it can be written again
+    File.WriteAllText(path, "$$$start" & vbCrLf & "x" & vbCrLf & "$$$end" & vbCrLf)
+    Assert.Throws(Of Exception)(Function() New IFOFile().load(path))
+    File.WriteAllText(path, "empty=" & vbCrLf)
     Dim ifo As New IFOFile
-    Assert.True(ifo.load(empty))
+    Assert.True(ifo.load(path))
     Dim v As Integer
     Assert.False(ifo.getIntValue("empty", v, 7))
     Assert.Equal(7, v)
