@@ -69,7 +69,7 @@ Public MustInherit Class BaseVRPIconData
     Protected Sub setStrValue(ByRef target As String, ByVal v As IFOValues)
         If v IsNot Nothing AndAlso v.count > 0 Then
             Try
-                target = CStr(v.Item(0, False).ToString())
+                target = v.Item(0, False).ToString()
             Catch ex As Exception
             End Try
         End If
@@ -82,7 +82,7 @@ Public MustInherit Class BaseVRPIconData
             target.Clear()
             Dim i As Integer
             For i = 0 To v.count - 1
-                target.Add(CStr(v.Item(i, False).ToString()))
+                target.Add(v.Item(i, False).ToString())
             Next
         End If
     End Sub

@@ -85,7 +85,7 @@ Public Class VRPNetLinks
         For i As Integer = 0 To nof - 1
             Dim d As VRPNetLink = _linkInfos(i)
             If d IsNot Nothing _
-            AndAlso (CInt(d.ToKey) = toKey _
+            AndAlso (d.ToKey = toKey _
             And d.ToName = toName) Then
                 fromKey = d.FromKey
                 fromName = d.FromName
@@ -107,8 +107,8 @@ Public Class VRPNetLinks
         Dim nof As Integer = _linkInfos.Count
         For i As Integer = 0 To nof - 1
             Dim link As VRPNetLink = _linkInfos(i)
-            If link IsNot Nothing AndAlso CInt(link.FromKey) = fromKey Then
-                dest.Add(CInt(link.ToKey))
+            If link IsNot Nothing AndAlso link.FromKey = fromKey Then
+                dest.Add(link.ToKey)
             End If
         Next
         Return dest
@@ -118,8 +118,8 @@ Public Class VRPNetLinks
         Dim nof As Integer = _linkInfos.Count
         For i As Integer = 0 To nof - 1
             Dim link As VRPNetLink = _linkInfos(i)
-            If link IsNot Nothing AndAlso CInt(link.ToKey) = toKey Then
-                dest.Add(CInt(link.FromKey))
+            If link IsNot Nothing AndAlso link.ToKey = toKey Then
+                dest.Add(link.FromKey)
             End If
         Next
         Return dest
@@ -133,7 +133,7 @@ Public Class VRPNetLinks
         Dim nof As Integer = _linkInfos.Count
         For i As Integer = 0 To nof - 1
             Dim link As VRPNetLink = _linkInfos(i)
-            If link IsNot Nothing AndAlso CInt(link.ToKey) = toKey Then
+            If link IsNot Nothing AndAlso link.ToKey = toKey Then
                 dest.Add(link.ToName)
             End If
         Next
