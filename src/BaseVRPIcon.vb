@@ -259,7 +259,6 @@ Public MustInherit Class BaseVRPIcon
         Dim scr As String = _data.genScript(_ru)
         _ru.writeScriptForDebug(scr)
 
-        runisOK = True
         retObj = _ru.runScript(scr, _data.vars.RObjName, False)
 
         ' A Nothing result counts as a failure, like an unsuccessful one.

@@ -218,7 +218,6 @@ Public Class IFOFile
     'マップの書き込み
     Dim key As String
     Dim values As IFOValues
-    Dim strWork As String
     Dim i As Integer
     For Each key In _map.Keys
       values = _map(key)
@@ -231,8 +230,7 @@ Public Class IFOFile
       ' comma would split into two on reload unless it went through ConvCommaToIfoValue first.
       If Not values.bMultiLineText Then
         '単行文字列
-        strWork = String.Format("{0}={1}", key, Join(values.ToArray(), ","))
-        sw.WriteLine(strWork)
+        sw.WriteLine(String.Format("{0}={1}", key, Join(values.ToArray(), ",")))
       Else
         '複数行文字列
         sw.WriteLine(String.Format("{0}=", key))
@@ -254,8 +252,6 @@ Public Class IFOFile
   ''' cleared first, so the file's entries replace the current ones rather than merging with them.
   ''' </summary>
   Public Function load(ByVal ifoPath As String) As Boolean
-    Dim strWork As String
-
     If Not System.IO.File.Exists(ifoPath) Then
       Return False
     End If
@@ -341,8 +337,7 @@ Public Class IFOFile
           End If
         End If
       End If
-      strWork = sr.ReadLine
-      inputData = strWork
+      inputData = sr.ReadLine
     Loop
     sr.Close()
 

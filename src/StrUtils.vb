@@ -139,8 +139,7 @@ Public Class StrUtils
           Return True
         End If
 
-        Dim iEnd As Integer = iDlmIndexPos
-        value = str.Substring(0, iEnd).Trim()
+        value = str.Substring(0, iDlmIndexPos).Trim()
         iNextStart = iDlmIndexPos
 
         Return True

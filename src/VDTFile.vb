@@ -249,9 +249,7 @@ Public Class VDTFile
             For j As Integer = 0 To ncolV - 1
                 _colNames(j) = ""
             Next
-            Dim s As String
             For j As Integer = 0 To ncolV - 1
-                s = ""
                 cur = readBufStrEndWith0A(fbuf, cur, _colNames(j))
                 If cur < 0 Then Return False
             Next
@@ -309,7 +307,6 @@ Public Class VDTFile
 
             Dim s As String
             For j As Integer = 0 To ncolV - 1
-                s = ""
                 cur = readBufStrEndWith0A(fbuf, cur, _colNames(j))
             Next
 
