@@ -121,7 +121,7 @@ Public Class VRPLog
   ''' <summary>
   ''' [[err]]
   ''' </summary>
-  Public Sub [err](ByVal msg As String)
+  Public Sub err(ByVal msg As String)
     ' Error output reads as the timestamp, then [ERROR], then the message.
     print("[ERROR] " & msg)
   End Sub
@@ -130,6 +130,6 @@ Public Class VRPLog
   ''' [[errLn]]
   ''' </summary>
   Public Sub errLn(ByVal msg As String)
-    [err](msg & vbCrLf)
+    err(msg & vbCrLf)
   End Sub
 End Class
